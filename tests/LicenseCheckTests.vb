@@ -15,7 +15,7 @@ Public Class LicenseCheckTests
     Private ReadOnly settingsFile As String = Path.Combine(folder, licDesc & "_G1.xml")
     Private ReadOnly wizardArgs As String = Path.Combine(folder, "wizard.args")
 
-    Private Function Install(ByVal withSettings As Boolean, ByVal firstRun As Integer) As Process
+    Private Function InstallAndStart(ByVal withSettings As Boolean, ByVal firstRun As Integer) As Process
         Directory.CreateDirectory(folder)
         For Each name In {"TeldeDex.exe", "QlmLicenseLib.dll"}
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, name), Path.Combine(folder, name))
@@ -43,7 +43,7 @@ Public Class LicenseCheckTests
     End Function
 
     Private Function RunToEnd(ByVal withSettings As Boolean, ByVal firstRun As Integer) As RegistryKey
-        Using program As Process = Install(withSettings, firstRun)
+        Using program As Process = InstallAndStart(withSettings, firstRun)
             Assert.True(program.WaitForExit(60000))
             Assert.Equal(0, program.ExitCode)
         End Using
@@ -70,7 +70,7 @@ Public Class LicenseCheckTests
 
     <Fact>
     Public Sub MissingSettingsFileStaysOnErrorMessage()
-        Using program As Process = Install(False, 0)
+        Using program As Process = InstallAndStart(False, 0)
             Dim shown As Boolean = False
             For tries As Integer = 1 To 60
                 If program.WaitForExit(500) Then Exit For
