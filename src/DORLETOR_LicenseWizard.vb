@@ -282,12 +282,9 @@ Public Class DORLETOR_LicenseWizard
     End Function
 
     Private Function DaysSinceBaseDate(ByVal dt As Date) As Integer
-        Dim Today = dt
-        Dim reldate As New DateTime(1951, 5, 31)
+        Dim baseDate As New DateTime(1951, 5, 31)
 
-        Dim singleDate As Integer = Today.Subtract(reldate).Days
-
-        Return singleDate
+        Return dt.Subtract(baseDate).Days
     End Function
 
 End Class
