@@ -272,12 +272,12 @@ Public Class DORLETOR_LicenseWizard
     End Function
 
     Private Function DecryptStoredValue() As String
-        Dim single3des As New Simple3Des(ResourceStrings.StringTable.GetString(460))
+        Dim tripleDes As New Simple3Des(ResourceStrings.StringTable.GetString(460))
         Dim cipherText As String = My.Computer.Registry.GetValue(regpath, ResourceStrings.StringTable.GetString(480), Nothing)
-        Dim card2 As String
-        card2 = single3des.DecryptData(cipherText)
+        Dim plainText As String
+        plainText = tripleDes.DecryptData(cipherText)
         cipherText = Nothing
-        Return card2
+        Return plainText
 
     End Function
 
