@@ -296,10 +296,10 @@ Public NotInheritable Class Simple3Des
     Private Function TruncateHash(ByVal key As String, ByVal length As Integer) As Byte()
         ' Initialise the crypto service provider.
 
-        Dim ds As New SHA1CryptoServiceProvider
+        Dim sha1 As New SHA1CryptoServiceProvider
         ' Hash the key. 
         Dim keyBytes() As Byte = System.Text.Encoding.Unicode.GetBytes(key)
-        Dim hash() As Byte = ds.ComputeHash(keyBytes)
+        Dim hash() As Byte = sha1.ComputeHash(keyBytes)
         ' Truncate or pad the hash. 
         ReDim Preserve hash(length - 1)
         Return hash
